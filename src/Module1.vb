@@ -1,0 +1,178 @@
+Option Explicit On
+Module Module1
+
+    Public Sub main()
+
+        Const APP_NAME As String = "Aggiunta catalogo normalizzati"
+        Dim VisiFolder As String
+        Dim ProfilesFolders As List(Of String)
+        Dim UserProfileFolder As String
+        Dim GuiLanguages() As String = {"Ita",
+                                        "Chn",
+                                        "Eng",
+                                        "Esp",
+                                        "Fra",
+                                        "Ger",
+                                        "Jpn",
+                                        "Tchn",
+                                        "Usa"}
+        Dim StandardsCatalogues As List(Of String)
+        Dim CatalogueName As String
+
+        Try
+            ' When no argument is given, this index throws and the error is reported the same
+            ' way as a blank name.
+            CatalogueName = Environment.GetCommandLineArgs(1)
+            If CatalogueName.Trim = "" Then Throw New Exception
+        Catch ex As Exception
+            MsgBox("Nessun catalogo da aggiungere specificato.", MsgBoxStyle.Critical, APP_NAME)
+            Exit Sub
+        End Try
+
+        ' All checks run before any file is written, so a failure here leaves every profile
+        ' untouched.
+        If Not GetVisiFolder(VisiFolder) Then
+            MsgBox("Impossibile individuare la cartella di installazione di VISI. Assicurarsi che l'eseguibile si trovi dentro la cartella di installazione di VISI.", MsgBoxStyle.Critical, APP_NAME)
+            Exit Sub
+        End If
+
+        StandardsCatalogues = GetCatalogueCfgFiles(VisiFolder, CatalogueName)
+        If StandardsCatalogues.Count = 0 Then
+            MsgBox("Nessun catalogo %c installato in %v.".Replace("%c", CatalogueName).Replace("%v", VisiFolder), MsgBoxStyle.Critical, APP_NAME)
+            Exit Sub
+        End If
+
+        UserProfileFolder = VisiFolder & "\User_profiles"
+        ProfilesFolders = GerProfilesFolders(UserProfileFolder)
+        If ProfilesFolders.Count = 0 Then
+            MsgBox("Nessun profilo trovato nella catrtella %u.".Replace("%u", UserProfileFolder), MsgBoxStyle.Critical, APP_NAME)
+            Exit Sub
+        End If
+
+        For Each ProfileFolder As String In ProfilesFolders
+            For Each GuiLanguage As String In GuiLanguages
+                For Each StandardsCatalogue As String In StandardsCatalogues
+                    ' If the catalogue exists under both Progress and Mould, both
+                    ' p_progress.cfg and p_mould.cfg get updated. Missing language folders
+                    ' just give False, which is ignored.
+                    AddCatalogue(CatalogueName, ProfileFolder & "\" & GuiLanguage, StandardsCatalogue.IndexOf("Mould") > -1)
+                Next
+            Next
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Rewrites the profile file so that the catalogue gets a single enabled entry, placed
+    ''' right after the [CATALOGS] header. Returns False when the file is missing or any step
+    ''' throws; on a missing file nothing is written.
+    ''' </summary>
+    Function AddCatalogue(ByVal CagalogueName As String, ByVal ProfileLanguageFolder As String, ByVal Mould As Boolean) As Boolean
+        Dim CogFilePath As String
+        Dim Enc As System.Text.Encoding
+        Dim Lines() As String
+        Dim ToLines() As String
+        Dim ToLinesCount As Integer
+        Dim LineBeforeCatalogSuppCompatib As Boolean
+        Dim LineAfterCatalogSuppCompatib As Boolean
+        Dim InsertNextLine As Boolean = False
+
+        Try
+
+            ' The same encoding is used to read and to write, so characters round-trip in the
+            ' system code page.
+            Enc = System.Text.Encoding.Default
+
+            CogFilePath = ProfileLanguageFolder & "\" & IIf(Mould, "p_mould.cfg", "p_progress.cfg")
+
+            If System.IO.File.Exists(CogFilePath) Then
+
+                Lines = System.IO.File.ReadAllLines(CogFilePath, Enc)
+                ' This gives Lines.Length + 1 slots, one more than the input, because at most
+                ' one line is ever inserted. For example, 10 lines read give 11 slots.
+                ReDim ToLines(Lines.Length)
+                ToLinesCount = -1
+                For i As Integer = 0 To Lines.Length - 1
+
+                    ' From the line after [CATALOGS] up to [SUPPLIER_COMPATIBILITY], any line
+                    ' that contains the catalogue name in any case is dropped. This removes
+                    ' old entries, while the inserted line is kept because it never comes from
+                    ' Lines.
+                    If LineAfterCatalogSuppCompatib Then
+                        If Lines(i).ToUpper.IndexOf(CagalogueName.ToUpper) < 0 Then
+                            ToLinesCount = ToLinesCount + 1
+                            ToLines(ToLinesCount) = Lines(i)
+                        End If
+                        If Lines(i).ToUpper = "[SUPPLIER_COMPATIBILITY]" Then
+                            LineAfterCatalogSuppCompatib = False
+                            LineBeforeCatalogSuppCompatib = True
+                        End If
+                    ElseIf LineBeforeCatalogSuppCompatib Then
+                        ToLinesCount = ToLinesCount + 1
+                        ToLines(ToLinesCount) = Lines(i)
+                    Else
+                        ToLinesCount = ToLinesCount + 1
+                        ToLines(ToLinesCount) = Lines(i)
+                        ' The header is only checked while neither flag is set, so a second
+                        ' [CATALOGS] never gets a second entry.
+                        If Lines(i).ToUpper = "[CATALOGS]" Then
+                            ToLinesCount = ToLinesCount + 1
+                            ToLines(ToLinesCount) = "# " & CagalogueName & " = 1;"
+                            LineAfterCatalogSuppCompatib = True
+                        End If
+                    End If
+
+                Next
+
+                ' Trims the unused slots, one per dropped line, plus the spare slot when no
+                ' header was found.
+                ReDim Preserve ToLines(ToLinesCount)
+                System.IO.File.WriteAllLines(CogFilePath, ToLines, Enc)
+                AddCatalogue = True
+
+            Else
+
+                ' File non trovato
+
+            End If
+
+        Catch ex As Exception
+
+            AddCatalogue = False
+
+        End Try
+
+    End Function
+
+    Function GetCatalogueCfgFiles(ByVal VisiFolder As String, ByVal CatalogueName As String) As List(Of String)
+        Dim FilePath As String
+        GetCatalogueCfgFiles = New List(Of String)
+        FilePath = VisiFolder & "\Library\Common\PARAM-NG\Dbs\Progress\" & CatalogueName & "\" & CatalogueName & ".cfg"
+        If System.IO.File.Exists(FilePath) Then GetCatalogueCfgFiles.Add(FilePath)
+        FilePath = VisiFolder & "\Library\Common\PARAM-NG\Dbs\Mould\" & CatalogueName & "\" & CatalogueName & ".cfg"
+        If System.IO.File.Exists(FilePath) Then GetCatalogueCfgFiles.Add(FilePath)
+    End Function
+
+    Function GerProfilesFolders(UserProfileFolder As String) As List(Of String)
+        GerProfilesFolders = New List(Of String)
+        ' Only the immediate subfolders are taken as profiles.
+        For Each profiledir As String In System.IO.Directory.GetDirectories(UserProfileFolder)
+            GerProfilesFolders.Add(profiledir)
+        Next
+    End Function
+
+    Private Function GetVisiFolder(ByRef VisiFolder As String) As Boolean
+        Try
+            VisiFolder = My.Application.Info.DirectoryPath
+            ' Walks up from the executable's folder. Past the root, GetParent returns Nothing
+            ' and ToString throws, which ends the search with False.
+            While Not System.IO.File.Exists(VisiFolder & "\bin64\visi.exe")
+                VisiFolder = System.IO.Directory.GetParent(VisiFolder).ToString
+            End While
+            GetVisiFolder = True
+        Catch ex As Exception
+            GetVisiFolder = False
+        End Try
+    End Function
+
+End Module
