@@ -94,12 +94,12 @@ Module Module1
                 ToLinesCount = -1
                 For i As Integer = 0 To Lines.Length - 1
 
-                    ' From the line after [CATALOGS] up to [SUPPLIER_COMPATIBILITY], any line
-                    ' that contains the catalogue name in any case is dropped. This removes
-                    ' old entries, while the inserted line is kept because it never comes from
-                    ' Lines.
+                    ' From the line after [CATALOGS] up to [SUPPLIER_COMPATIBILITY], any entry
+                    ' whose name (before "=", without "#") is the catalogue name in any case is
+                    ' dropped. This removes old entries, while the inserted line is kept because
+                    ' it never comes from Lines.
                     If LineAfterCatalogSuppCompatib Then
-                        If Lines(i).ToUpper.IndexOf(CagalogueName.ToUpper) < 0 Then
+                        If Lines(i).TrimStart("#"c, " "c).Split("="c)(0).Trim.ToUpper <> CagalogueName.ToUpper Then
                             ToLinesCount = ToLinesCount + 1
                             ToLines(ToLinesCount) = Lines(i)
                         End If
@@ -155,6 +155,7 @@ Module Module1
 
     Function GerProfilesFolders(UserProfileFolder As String) As List(Of String)
         GerProfilesFolders = New List(Of String)
+        If Not System.IO.Directory.Exists(UserProfileFolder) Then Exit Function
         ' Only the immediate subfolders are taken as profiles.
         For Each profiledir As String In System.IO.Directory.GetDirectories(UserProfileFolder)
             GerProfilesFolders.Add(profiledir)

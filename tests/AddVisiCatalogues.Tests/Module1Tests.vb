@@ -37,14 +37,14 @@ Public Class Module1Tests
     End Sub
 
     <Fact>
-    Public Sub AddCatalogueDropsOldEntriesOnlyUpToSupplierCompatibility()
+    Public Sub AddCatalogueDropsOnlyItsOwnOldEntriesUpToSupplierCompatibility()
         Dim Folder As String = NewFolder()
         Dim Cfg As String = Path.Combine(Folder, "p_mould.cfg")
-        File.WriteAllLines(Cfg, {"[GENERAL]", "Beta = 2;", "[catalogs]", "# beta = 0;", "#BETA=1;", "# Gamma = 1;", "[SUPPLIER_COMPATIBILITY]", "Beta = 1;", "[CATALOGS]"})
+        File.WriteAllLines(Cfg, {"[GENERAL]", "Beta = 2;", "[catalogs]", "# beta = 0;", "#BETA=1;", "# BetaPlus = 1;", "# Gamma = 1;", "[SUPPLIER_COMPATIBILITY]", "Beta = 1;", "[CATALOGS]"})
 
         Assert.True(AddCatalogue("Beta", Folder, True))
 
-        Assert.Equal({"[GENERAL]", "Beta = 2;", "[catalogs]", "# Beta = 1;", "# Gamma = 1;", "[SUPPLIER_COMPATIBILITY]", "Beta = 1;", "[CATALOGS]"}, File.ReadAllLines(Cfg))
+        Assert.Equal({"[GENERAL]", "Beta = 2;", "[catalogs]", "# Beta = 1;", "# BetaPlus = 1;", "# Gamma = 1;", "[SUPPLIER_COMPATIBILITY]", "Beta = 1;", "[CATALOGS]"}, File.ReadAllLines(Cfg))
     End Sub
 
     <Fact>
