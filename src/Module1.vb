@@ -43,7 +43,7 @@ Module Module1
         End If
 
         UserProfileFolder = VisiFolder & "\User_profiles"
-        ProfilesFolders = GerProfilesFolders(UserProfileFolder)
+        ProfilesFolders = GetProfilesFolders(UserProfileFolder)
         If ProfilesFolders.Count = 0 Then
             MsgBox("Nessun profilo trovato nella catrtella %u.".Replace("%u", UserProfileFolder), MsgBoxStyle.Critical, APP_NAME)
             Exit Sub
@@ -67,8 +67,8 @@ Module Module1
     ''' right after the [CATALOGS] header. Returns False when the file is missing or any step
     ''' throws; on a missing file nothing is written.
     ''' </summary>
-    Function AddCatalogue(ByVal CagalogueName As String, ByVal ProfileLanguageFolder As String, ByVal Mould As Boolean) As Boolean
-        Dim CogFilePath As String
+    Function AddCatalogue(ByVal CatalogueName As String, ByVal ProfileLanguageFolder As String, ByVal Mould As Boolean) As Boolean
+        Dim CfgFilePath As String
         Dim Enc As System.Text.Encoding
         Dim Lines() As String
         Dim ToLines() As String
@@ -83,11 +83,11 @@ Module Module1
             ' system code page.
             Enc = System.Text.Encoding.Default
 
-            CogFilePath = ProfileLanguageFolder & "\" & IIf(Mould, "p_mould.cfg", "p_progress.cfg")
+            CfgFilePath = ProfileLanguageFolder & "\" & IIf(Mould, "p_mould.cfg", "p_progress.cfg")
 
-            If System.IO.File.Exists(CogFilePath) Then
+            If System.IO.File.Exists(CfgFilePath) Then
 
-                Lines = System.IO.File.ReadAllLines(CogFilePath, Enc)
+                Lines = System.IO.File.ReadAllLines(CfgFilePath, Enc)
                 ' This gives Lines.Length + 1 slots, one more than the input, because at most
                 ' one line is ever inserted. For example, 10 lines read give 11 slots.
                 ReDim ToLines(Lines.Length)
@@ -99,7 +99,7 @@ Module Module1
                     ' dropped. This removes old entries, while the inserted line is kept because
                     ' it never comes from Lines.
                     If LineAfterCatalogSuppCompatib Then
-                        If Lines(i).TrimStart("#"c, " "c).Split("="c)(0).Trim.ToUpper <> CagalogueName.ToUpper Then
+                        If Lines(i).TrimStart("#"c, " "c).Split("="c)(0).Trim.ToUpper <> CatalogueName.ToUpper Then
                             ToLinesCount = ToLinesCount + 1
                             ToLines(ToLinesCount) = Lines(i)
                         End If
@@ -117,7 +117,7 @@ Module Module1
                         ' [CATALOGS] never gets a second entry.
                         If Lines(i).ToUpper = "[CATALOGS]" Then
                             ToLinesCount = ToLinesCount + 1
-                            ToLines(ToLinesCount) = "# " & CagalogueName & " = 1;"
+                            ToLines(ToLinesCount) = "# " & CatalogueName & " = 1;"
                             LineAfterCatalogSuppCompatib = True
                         End If
                     End If
@@ -127,7 +127,7 @@ Module Module1
                 ' Trims the unused slots, one per dropped line, plus the spare slot when no
                 ' header was found.
                 ReDim Preserve ToLines(ToLinesCount)
-                System.IO.File.WriteAllLines(CogFilePath, ToLines, Enc)
+                System.IO.File.WriteAllLines(CfgFilePath, ToLines, Enc)
                 AddCatalogue = True
 
             Else
@@ -153,12 +153,12 @@ Module Module1
         If System.IO.File.Exists(FilePath) Then GetCatalogueCfgFiles.Add(FilePath)
     End Function
 
-    Function GerProfilesFolders(UserProfileFolder As String) As List(Of String)
-        GerProfilesFolders = New List(Of String)
+    Function GetProfilesFolders(UserProfileFolder As String) As List(Of String)
+        GetProfilesFolders = New List(Of String)
         If Not System.IO.Directory.Exists(UserProfileFolder) Then Exit Function
         ' Only the immediate subfolders are taken as profiles.
         For Each profiledir As String In System.IO.Directory.GetDirectories(UserProfileFolder)
-            GerProfilesFolders.Add(profiledir)
+            GetProfilesFolders.Add(profiledir)
         Next
     End Function
 
