@@ -73,8 +73,8 @@ Module Module1
         Dim Lines() As String
         Dim ToLines() As String
         Dim ToLinesCount As Integer
-        Dim LineBeforeCatalogSuppCompatib As Boolean
-        Dim LineAfterCatalogSuppCompatib As Boolean
+        Dim AfterSupplierCompatibility As Boolean
+        Dim InCatalogsSection As Boolean
         Dim InsertNextLine As Boolean = False
 
         Try
@@ -98,16 +98,16 @@ Module Module1
                     ' whose name (before "=", without "#") is the catalogue name in any case is
                     ' dropped. This removes old entries, while the inserted line is kept because
                     ' it never comes from Lines.
-                    If LineAfterCatalogSuppCompatib Then
+                    If InCatalogsSection Then
                         If Lines(i).TrimStart("#"c, " "c).Split("="c)(0).Trim.ToUpper <> CatalogueName.ToUpper Then
                             ToLinesCount = ToLinesCount + 1
                             ToLines(ToLinesCount) = Lines(i)
                         End If
                         If Lines(i).ToUpper = "[SUPPLIER_COMPATIBILITY]" Then
-                            LineAfterCatalogSuppCompatib = False
-                            LineBeforeCatalogSuppCompatib = True
+                            InCatalogsSection = False
+                            AfterSupplierCompatibility = True
                         End If
-                    ElseIf LineBeforeCatalogSuppCompatib Then
+                    ElseIf AfterSupplierCompatibility Then
                         ToLinesCount = ToLinesCount + 1
                         ToLines(ToLinesCount) = Lines(i)
                     Else
@@ -118,7 +118,7 @@ Module Module1
                         If Lines(i).ToUpper = "[CATALOGS]" Then
                             ToLinesCount = ToLinesCount + 1
                             ToLines(ToLinesCount) = "# " & CatalogueName & " = 1;"
-                            LineAfterCatalogSuppCompatib = True
+                            InCatalogsSection = True
                         End If
                     End If
 
