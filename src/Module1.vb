@@ -75,7 +75,6 @@ Module Module1
         Dim ToLinesCount As Integer
         Dim AfterSupplierCompatibility As Boolean
         Dim InCatalogsSection As Boolean
-        Dim InsertNextLine As Boolean = False
 
         Try
 
